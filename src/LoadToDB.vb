@@ -16,9 +16,9 @@ Module LoadToDB
                 If xImport.Actualizat Then
                     Console.Write(vbCrLf & "Datele au fost salvate!")
                     WriteLog("Datele au fost salvate")
-                    ' Prices are refreshed only when new data was stored and the file name after
-                    ' the last backslash is exactly "\pamdro.ihs", compared with case.
-                    If args(0).Substring(args(0).LastIndexOf("\"), args(0).Length - args(0).LastIndexOf("\")) = "\pamdro.ihs" Then
+                    ' Prices are refreshed only when new data was stored and the file name is
+                    ' exactly "pamdro.ihs", compared with case.
+                    If IO.Path.GetFileName(args(0)) = "pamdro.ihs" Then
                         UpdatePartsPrice()
                     End If
                 Else

@@ -46,7 +46,7 @@ Module Modul
     ''' file if needed.
     ''' </summary>
     Public Sub WriteLog(ByVal msg As String)
-        Dim LogFile As String = IO.Path.GetDirectoryName(Assembly.GetEntryAssembly.Location) & "\" & "LoadFromVELLELOR.log"
+        Dim LogFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetEntryAssembly.Location), "LoadFromVELLELOR.log")
         IO.File.AppendAllText(LogFile, String.Format("Log la data: {0:dd-MM-yyyy HH:mm:ss} -- Mesaj: {1}{2}", DateTime.Now, msg, Environment.NewLine))
     End Sub
 
