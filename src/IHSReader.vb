@@ -190,6 +190,7 @@ Public Class IHSReader
                                     Return False
                                 End If
 
+                                strAux = ""
                                 currentSeg = nextSeg
 
                                 currentSeg.IdDictionarParinte = seg2.IdDictionar
