@@ -13,6 +13,7 @@ Public Module Server
 
     Public Sub Main(ByVal args() As String)
         Start(args(0), args.Skip(1).ToArray)
+        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:1433")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 
@@ -106,9 +107,8 @@ Public Module Server
                     Trimite(s, CType(w.BaseStream, MemoryStream).ToArray)
                 Loop
             End Using
-        Catch ex As EndOfStreamException
-            ' clientul a inchis conexiunea
-        Catch ex As IOException
+        Catch ex As Exception
+            ' clientul a inchis conexiunea sau a trimis ceva ce nu stim citi
         End Try
     End Sub
 
