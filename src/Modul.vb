@@ -9,9 +9,10 @@ Module Modul
     Dim Server As String = Configuration.ConfigurationManager.AppSettings.Get("IpServer")
     Dim Database As String = Configuration.ConfigurationManager.AppSettings.Get("BazaDeDate")
     ''' <summary>
-    ''' Connection Timeout = 0 makes opening a connection wait without a limit.
+    ''' Connection Timeout = 0 makes opening a connection wait without a limit. SqlClient on Linux
+    ''' keeps that wait only with MultiSubnetFailover; without it, it may close the new socket at once.
     ''' </summary>
-    Public strConnect As String = "Data Source=" & Server & ";Initial Catalog= " & Database & ";User Id=sqlimport;Password=YOUR_PASSWORD; Connection Timeout = 0;"
+    Public strConnect As String = "Data Source=" & Server & ";Initial Catalog= " & Database & ";User Id=sqlimport;Password=YOUR_PASSWORD; Connection Timeout = 0; MultiSubnetFailover = True;"
 
     ''' <summary>
     ''' Inside IHSReader, the class's own GetSegment takes precedence over this one.
