@@ -442,7 +442,7 @@ Public Class IHSReader
 
     ''' <summary>
     ''' Depth-first search by code, and the first match in key order wins, so codes should be unique
-    ''' across the tree.
+    ''' across the tree; an unknown code gives Nothing.
     ''' </summary>
     Public Function GetSegment(ByVal start As String, ByVal segmente As clsColSegmente) As clsSegment
 
@@ -457,7 +457,7 @@ Public Class IHSReader
             ElseIf itrSeg.Segmente.Count > 0 Then
                 currentSeg = GetSegment(start, itrSeg.Segmente)
 
-                If currentSeg.Valoare = start Then
+                If currentSeg IsNot Nothing AndAlso currentSeg.Valoare = start Then
                     Exit For
                 End If
 

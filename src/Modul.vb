@@ -31,7 +31,7 @@ Module Modul
             ElseIf itrSeg.Segmente.Count > 0 Then
                 currentSeg = GetSegment(start, itrSeg.Segmente)
 
-                If currentSeg.Valoare = start Then
+                If currentSeg IsNot Nothing AndAlso currentSeg.Valoare = start Then
                     Exit For
                 End If
 

@@ -79,6 +79,20 @@ Public Class TesteImport
         Assert.Equal("O''Brien", descriere)
     End Sub
 
+    <Fact>
+    Public Sub GetSegmentCautaInToateRamurile()
+        ' Doua ramuri cu copii: oricare e parcursa prima, copilul celeilalte este gasit.
+        Dim segmente As New clsColSegmente
+        For Each cod As String In {"A00", "B00"}
+            Dim s As New clsSegment With {.Valoare = cod}
+            s.Segmente.Add(cod, New clsSegment With {.Valoare = cod.Substring(0, 1) & "10"})
+            segmente.Add(cod, s)
+        Next
+        Dim x As New IHSReader("")
+        Assert.Equal("A10", x.GetSegment("A10", segmente).Valoare)
+        Assert.Equal("B10", x.GetSegment("B10", segmente).Valoare)
+    End Sub
+
     ''' <summary>
     ''' Copies a data file into a folder of its own, with each pair of strings replaced.
     ''' </summary>
