@@ -234,6 +234,7 @@ Public Class IHSReader
                                                 nextSeg = GetSegment(start, Mesaj.Segmente)
                                             Catch ex As Exception
                                                 WriteLog(ex.Message & " " & currentLine & " - " & i)
+                                                Throw
                                             End Try
 
                                             If nextSeg.Valoare = seg2End.Valoare Then

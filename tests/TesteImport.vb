@@ -40,7 +40,9 @@ Public Class TesteImport
     Public Sub IntrareaGresitaEsteRefuzata()
         Assert.Equal(0, LoadToDB.Main({}))
         Dim necunoscut As String = Copie("VISTAOTD1.ihs", "tip.ihs", "VISTAOTD1", "NECUNOSCU")
-        For Each cale As String In {"", Path.Combine(Dosar, "fisier.txt"), Path.Combine(Dosar, "lipsa.ihs"), necunoscut}
+        ' Un cod de segment necunoscut dupa linia de continuare D11.
+        Dim codGresit As String = Copie("VISTAOTD1.ihs", "cod.ihs", "20261201", "20250404", "D10B200", "D12B200")
+        For Each cale As String In {"", Path.Combine(Dosar, "fisier.txt"), Path.Combine(Dosar, "lipsa.ihs"), necunoscut, codGresit}
             Assert.False(New IHSReader(cale).ReadIHS, cale)
         Next
     End Sub
