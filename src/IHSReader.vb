@@ -237,7 +237,9 @@ Public Class IHSReader
                                                 Throw
                                             End Try
 
-                                            If nextSeg.Valoare = seg2End.Valoare Then
+                                            ' A new record ends the continuation, and currentSeg
+                                            ' stays on the segment whose row is inserted below.
+                                            If nextSeg.Valoare = seg2End.Valoare Or nextSeg.EProprietate = 0 Then
                                                 Exit Do
                                             End If
 
@@ -248,6 +250,16 @@ Public Class IHSReader
                                         ' Properties from all continuation lines go into a single
                                         ' row.
                                         currentSeg.IdDictionar = xMain.InsertDictionar(strPropAux.ToString, proprietati, currentSeg.IdDictionarParinte, currentSeg.IdCapitol)
+
+                                        If Not xMain.StatusCode Then
+                                            If Actualizat And xMain.InTran Then
+                                                xMain.RollbackTransaction()
+                                            End If
+                                            Return False
+                                        End If
+
+                                        ' The next line's segment, read by the next pass.
+                                        currentSeg = nextSeg
 
                                         strPropAux = ""
                                         proprietati = Nothing
