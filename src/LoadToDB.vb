@@ -63,6 +63,8 @@ Module LoadToDB
         Catch ex As Exception
             ' A failed price refresh is only logged and does not affect the exit code.
             WriteLog("Eroare la actualizarea preturilor : " & ex.Message)
+        Finally
+            conn.Close()
         End Try
 
     End Sub
