@@ -447,8 +447,8 @@ Public Class IHSReader
 
     Private Sub UpdateStatus(ByVal i As Long)
         procentFisier = (i * 100) / NrLiniiFisier
-        If procentFisier = 100 Then Console.Write(StrDup(7, ChrW(8)))
-        Console.Write(StrDup(6, ChrW(8)))
+        If procentFisier = 100 Then Console.Write(StrDup(7, ControlChars.Back))
+        Console.Write(StrDup(6, ControlChars.Back))
         Console.Write("{0:00.00}%", procentFisier)
 
     End Sub
