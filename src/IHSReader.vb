@@ -147,7 +147,7 @@ Public Class IHSReader
                     End If
 
                     ' Parent id 0 marks a top-level record.
-                    seg1.IdDictionar = xMain.InsertDictionar(strAux.ToString, proprietatiSeg01, 0, seg1.IdCapitol)
+                    seg1.IdDictionar = xMain.InsertDictionar(strAux, proprietatiSeg01, 0, seg1.IdCapitol)
                     If Not xMain.StatusCode Then
                         If Actualizat And xMain.InTran Then
                             xMain.RollbackTransaction()
@@ -181,7 +181,7 @@ Public Class IHSReader
                             ' properties; 0 means it starts a new record.
                             If nextSeg.EProprietate = 0 Then
 
-                                seg2.IdDictionar = xMain.InsertDictionar(strAux.ToString, proprietatiSeg02, seg2.IdDictionarParinte, seg2.IdCapitol)
+                                seg2.IdDictionar = xMain.InsertDictionar(strAux, proprietatiSeg02, seg2.IdDictionarParinte, seg2.IdCapitol)
 
                                 If Not xMain.StatusCode Then
                                     If Actualizat And xMain.InTran Then
@@ -249,7 +249,7 @@ Public Class IHSReader
 
                                         ' Properties from all continuation lines go into a single
                                         ' row.
-                                        currentSeg.IdDictionar = xMain.InsertDictionar(strPropAux.ToString, proprietati, currentSeg.IdDictionarParinte, currentSeg.IdCapitol)
+                                        currentSeg.IdDictionar = xMain.InsertDictionar(strPropAux, proprietati, currentSeg.IdDictionarParinte, currentSeg.IdCapitol)
 
                                         If Not xMain.StatusCode Then
                                             If Actualizat And xMain.InTran Then
@@ -266,7 +266,7 @@ Public Class IHSReader
 
                                     ElseIf nextSeg.EProprietate = 0 Then
 
-                                        currentSeg.IdDictionar = xMain.InsertDictionar(strPropAux.ToString, proprietati, currentSeg.IdDictionarParinte, currentSeg.IdCapitol)
+                                        currentSeg.IdDictionar = xMain.InsertDictionar(strPropAux, proprietati, currentSeg.IdDictionarParinte, currentSeg.IdCapitol)
 
                                         If Not xMain.StatusCode Then
                                             If Actualizat And xMain.InTran Then
@@ -318,7 +318,7 @@ Public Class IHSReader
                                     currentSeg = GetSegment(start, Mesaj.Segmente)
                                 Loop
 
-                                seg2.IdDictionar = xMain.InsertDictionar(strAux.ToString, proprietatiSeg02, seg2.IdDictionarParinte, seg2.IdCapitol)
+                                seg2.IdDictionar = xMain.InsertDictionar(strAux, proprietatiSeg02, seg2.IdDictionarParinte, seg2.IdCapitol)
 
                                 If Not xMain.StatusCode Then
                                     If Actualizat And xMain.InTran Then
