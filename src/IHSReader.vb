@@ -385,16 +385,16 @@ Public Class IHSReader
     ''' characters left. Reading stops at the end of the line, so missing trailing fields are not
     ''' added. Entries are appended, so callers can merge continuation lines into one list.
     ''' </summary>
-    Public Sub GetProperties(ByRef x As clsSegment, ByVal linieCurenta As String, ByRef proprietati As Collections.ArrayList, ByRef descriere As String)
+    Public Sub GetProperties(ByRef segment As clsSegment, ByVal linieCurenta As String, ByRef proprietati As Collections.ArrayList, ByRef descriere As String)
 
         Dim size As Long
         contor = 0
 
         Dim prop As clsProprietate
 
-        For i As Integer = 1 To x.Proprietati.Count
+        For i As Integer = 1 To segment.Proprietati.Count
 
-            prop = GetValueByKey(i, x.Proprietati)
+            prop = GetValueByKey(i, segment.Proprietati)
 
             size = prop.Dimensiune
 
@@ -481,8 +481,8 @@ Public Class IHSReader
 
     End Function
 
-    Public Sub New(ByVal mvarFisier As String)
-        Me.Fisier = mvarFisier
+    Public Sub New(ByVal cale As String)
+        Me.Fisier = cale
     End Sub
 
     ''' <summary>

@@ -22,8 +22,8 @@ Module Modul
         Dim currentSeg As clsSegment = Nothing
         Dim itrSeg As clsSegment = Nothing
 
-        For Each key As Object In segmente
-            itrSeg = key.Value
+        For Each intrare As Object In segmente
+            itrSeg = intrare.Value
 
             If itrSeg.Valoare = start Then
                 currentSeg = itrSeg
