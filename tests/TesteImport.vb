@@ -15,9 +15,9 @@ Public Class TesteImport
     <Fact>
     Public Sub ImportStocheazaMesajele()
         Dim ultim As Integer = CInt(Interogare("SELECT COALESCE(MAX(Id), 0) FROM Dictionar")(0))
-        Dim x As New IHSReader(Copie("VISTAOTD1.ihs", "VISTAOTD1.ihs", "20261201", "20250101"))
-        Assert.True(x.ReadIHS)
-        Assert.True(x.Actualizat)
+        Dim xImport As New IHSReader(Copie("VISTAOTD1.ihs", "VISTAOTD1.ihs", "20261201", "20250101"))
+        Assert.True(xImport.ReadIHS)
+        Assert.True(xImport.Actualizat)
         ' Parintele numarat de la inceputul importului (0 = fara parinte), capitolul, descrierea.
         Assert.Equal({"0|1|", "1|2|Comanda 1", "2|3|Filtru ulei", "2|3|Bujie", "0|1|", "5|2|Comanda 2", "6|3|Stergator"},
                      Interogare("SELECT CASE WHEN IdDictionarParinte = 0 THEN 0 ELSE IdDictionarParinte - @p0 END, IdCapitol, Descriere FROM Dictionar WHERE Id > @p0 ORDER BY Id", ultim))
@@ -30,9 +30,9 @@ Public Class TesteImport
         Dim cale As String = Copie("VISTAOTD1.ihs", "VISTAOTD1.ihs", "20261201", "20250202")
         Assert.True(New IHSReader(cale).ReadIHS)
         Dim randuri As String() = Interogare("SELECT COUNT(*) FROM Dictionar")
-        Dim x As New IHSReader(cale)
-        Assert.True(x.ReadIHS)
-        Assert.False(x.Actualizat)
+        Dim xImport As New IHSReader(cale)
+        Assert.True(xImport.ReadIHS)
+        Assert.False(xImport.Actualizat)
         Assert.Equal(randuri, Interogare("SELECT COUNT(*) FROM Dictionar"))
     End Sub
 
@@ -70,13 +70,13 @@ Public Class TesteImport
     <Fact>
     Public Sub GetPropertiesCitesteLiniaScurta()
         Dim tip As New clsTipFisier("VISTAOTD1")
-        Dim x As New IHSReader("")
+        Dim xImport As New IHSReader("")
         Dim proprietati As New ArrayList
         Dim descriere As String = ""
         ' AFISARE, ultimul camp al lui D00, este taiat la cat a ramas din linie.
-        x.GetProperties(x.GetSegment("D00", tip.Segmente), "D00CMD1      O'Brien", proprietati, descriere)
+        xImport.GetProperties(xImport.GetSegment("D00", tip.Segmente), "D00CMD1      O'Brien", proprietati, descriere)
         ' Campurile lui D10 de dupa sfarsitul liniei lipsesc.
-        x.GetProperties(x.GetSegment("D10", tip.Segmente), "D10A100", proprietati, descriere)
+        xImport.GetProperties(xImport.GetSegment("D10", tip.Segmente), "D10A100", proprietati, descriere)
         Assert.Equal({"10, 'D00'", "11, 'CMD1'", "12, 'O''Brien'", "13, 'D10'", "14, 'A100'"}, proprietati.ToArray)
         Assert.Equal("O''Brien", descriere)
     End Sub
@@ -90,9 +90,9 @@ Public Class TesteImport
             s.Segmente.Add(cod, New clsSegment With {.Valoare = cod.Substring(0, 1) & "10"})
             segmente.Add(cod, s)
         Next
-        Dim x As New IHSReader("")
-        Assert.Equal("A10", x.GetSegment("A10", segmente).Valoare)
-        Assert.Equal("B10", x.GetSegment("B10", segmente).Valoare)
+        Dim xImport As New IHSReader("")
+        Assert.Equal("A10", xImport.GetSegment("A10", segmente).Valoare)
+        Assert.Equal("B10", xImport.GetSegment("B10", segmente).Valoare)
     End Sub
 
     ''' <summary>
