@@ -56,8 +56,6 @@ Module LoadToDB
             cmd.CommandTimeout = 1000
             cmd.ExecuteNonQuery()
 
-            conn.Close()
-
             WriteLog("Preturile pieselor au fost actualizate!")
 
         Catch ex As Exception
